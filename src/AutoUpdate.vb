@@ -51,7 +51,7 @@ Module AutoUpdate
         ' Run the install
         Dim packagePath, commandLine As String
         packagePath = MSIFile
-        commandLine = Nothing
+        commandLine = ""
         Dim result As Integer = MsiInstallProduct(packagePath, commandLine)
 
         ' Return the result
