@@ -68,7 +68,14 @@ def main():
         subprocess.run(["openssl", "req", "-x509", "-newkey", "rsa:2048", "-nodes", "-days", "365",
                         "-subj", "/CN=" + HOST, "-addext", "subjectAltName=DNS:" + HOST,
                         "-keyout", KEY, "-out", CERT], check=True, stderr=subprocess.DEVNULL)
-    # cert-sync drops from Mono's store what the file it is given lacks: give it the system's too
+    # Mono's store keeps the certificates of earlier starts, which share the name: drop them first.
+    # cert-sync drops from it what the file it is given lacks: give it the system's too
+    for store in ("/usr/share/.mono/certs/Trust", "/usr/share/.mono/new-certs/Trust"):
+        for name in os.listdir(store) if os.path.isdir(store) else []:
+            with open(os.path.join(store, name), "rb") as f:
+                stale = HOST.encode() in f.read()
+            if stale:
+                os.remove(os.path.join(store, name))
     with tempfile.NamedTemporaryFile("w", suffix=".crt") as bundle:
         for name in ("/etc/ssl/certs/ca-certificates.crt", CERT):
             if os.path.exists(name):
