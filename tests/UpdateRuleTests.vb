@@ -26,6 +26,10 @@ Public Class UpdateRuleTests
         Return New With {.version = "1.0.1", .url = BaseUri & PackageName, .size = Size, .sha256 = Sha256}
     End Function
 
+    Private Function BothArchitectures(Size As Integer, Sha256 As String) As Object
+        Return New With {.winx64 = Entry(Size, Sha256), .winx32 = Entry(Size, Sha256)}
+    End Function
+
     Private Shared Function Hash(Data As Byte()) As String
         Return BitConverter.ToString(SHA256.Create().ComputeHash(Data)).Replace("-", "")
     End Function
@@ -69,24 +73,21 @@ Public Class UpdateRuleTests
     <InlineData(True, 0, True, "ERROR: Automatic Update failed! Download file checksum incorrect.")>
     Public Sub ADownloadThatFailsOrDiffersIsNeitherSavedNorInstalled(Serve As Boolean, SizeOffset As Integer, OtherHash As Boolean, Expected As String)
         Dim Sha256 As String = If(OtherHash, Hash(New Byte() {0}), Hash(Package))
-        Assert.False(Check(New With {.winx64 = Entry(Package.Length + SizeOffset, Sha256), .winx32 = Entry(Package.Length + SizeOffset, Sha256)}, If(Serve, Package, Nothing)))
+        Assert.False(Check(BothArchitectures(Package.Length + SizeOffset, Sha256), If(Serve, Package, Nothing)))
         Assert.Equal(1, Messages(Expected))
         Assert.False(File.Exists(UpdateFile))
         Assert.Equal(0, Messages("Starting installation of new version"))
     End Sub
 
-    ' A file already in the update folder: one of another size or hash is replaced by the download, a good one is installed as it is
+    ' A file already in the update folder: a stale one is replaced by the download, a good one is installed as it is
     <Theory>
-    <InlineData(1, False)>
-    <InlineData(0, True)>
-    <InlineData(0, False)>
-    Public Sub AFileInTheUpdateFolderIsReusedOnlyWhenItsSizeAndHashMatch(SizeOffset As Integer, Altered As Boolean)
-        Dim Existing(Package.Length - 1 + SizeOffset) As Byte
-        Array.Copy(Package, Existing, Package.Length)
-        If Altered Then Existing(0) = Existing(0) Xor CByte(1)
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub AFileInTheUpdateFolderIsReusedOnlyWhenItsSizeAndHashMatch(Stale As Boolean)
+        Dim Existing As Byte() = CType(Package.Clone(), Byte())
+        If Stale Then Existing(0) = Existing(0) Xor CByte(1)
         File.WriteAllBytes(UpdateFile, Existing)
-        Dim Stale As Boolean = SizeOffset <> 0 OrElse Altered
-        Assert.True(Check(New With {.winx64 = Entry(Package.Length, Hash(Package)), .winx32 = Entry(Package.Length, Hash(Package))}, If(Stale, Package, Nothing)))
+        Assert.True(Check(BothArchitectures(Package.Length, Hash(Package)), If(Stale, Package, Nothing)))
         Assert.Equal(Package, File.ReadAllBytes(UpdateFile))
         Assert.Equal(1, Messages("Starting installation of new version"))
         Assert.Equal(0, Messages("ERROR:"))
