@@ -2,7 +2,6 @@
    with gcc into libmsi.so, that exports the two functions src/AutoUpdate.vb declares. It installs
    nothing: it opens the package at the Windows-style path it is given and says so on stderr. */
 #include <stdio.h>
-#include <string.h>
 
 #define ERROR_SUCCESS 0
 #define ERROR_INSTALL_PACKAGE_OPEN_FAILED 1619
