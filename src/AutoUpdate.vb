@@ -223,6 +223,7 @@ Module AutoUpdate
             Logger("Starting installation of new version", EventLogHandle)
             If InstallMSI(UpdateFullFilenme) = False Then
                 Logger("ERROR: Failed to install MSI!", EventLogHandle)
+                Return False
             End If
 
             Return True

@@ -79,6 +79,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Job5_APackageThatWindowsInstallerRejectsFailsTheCheck()
+        Dim Log As EventLog = NewApplicationLog()
+        Dim Folder As String = NewFolder()
+        File.WriteAllBytes(Path.Combine(Folder, "DorneZaServiceAgent-1.0.2.msi"), New Byte(4095) {})
+        Dim Server As Process = StartUpdateApi(Folder)
+        Dim LastCheck As DateTime
+        Try
+            Assert.False(ServiceAgentAutomaticUpdate(Log, LastCheck))
+        Finally
+            Server.Kill()
+        End Try
+        Assert.Equal(DateTime.MinValue, LastCheck)
+        Assert.Equal(1, Messages("ERROR: Failed to install MSI!"))
+    End Sub
+
+    <Fact>
     Public Sub Job6_AfterASuccessfulCheckTheNextTurnStartsNoOther()
         NewApplicationLog()
         Dim Server As Process = StartUpdateApi(NewPackageFolder("0.9.5"))

@@ -45,9 +45,11 @@ Module ProgramRun
         Return Process.Start(Info)
     End Function
 
+    ' Random bytes after the signature that begins every Windows Installer package
     Public Function NewPackage() As Byte()
         Dim Package(4095) As Byte
         Call New Random().NextBytes(Package)
+        Array.Copy(New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}, Package, 8)
         Return Package
     End Function
 
