@@ -48,30 +48,29 @@ Public Class JobTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub Job4_AVersionThatIsNotNewerIsCurrent()
+    ' One check, as the agent's loop starts it, against the update API stand-in offering the packages in Folder
+    Private Function CheckAgainst(Folder As String, ByRef LastCheck As DateTime) As Boolean
         Dim Log As EventLog = NewApplicationLog()
-        Dim Server As Process = StartUpdateApi(NewPackageFolder("0.9.5"))
-        Dim LastCheck As DateTime
+        Dim Server As Process = StartUpdateApi(Folder)
         Try
-            Assert.True(ServiceAgentAutomaticUpdate(Log, LastCheck))
+            Return ServiceAgentAutomaticUpdate(Log, LastCheck)
         Finally
             Server.Kill()
         End Try
+    End Function
+
+    <Fact>
+    Public Sub Job4_AVersionThatIsNotNewerIsCurrent()
+        Dim LastCheck As DateTime
+        Assert.True(CheckAgainst(NewPackageFolder("0.9.5"), LastCheck))
         Assert.NotEqual(DateTime.MinValue, LastCheck)
         Assert.Equal(1, Messages("Application version is current"))
     End Sub
 
     <Fact>
     Public Sub Job5_ANewerPackageIsDownloadedVerifiedSavedAndInstalled()
-        Dim Log As EventLog = NewApplicationLog()
         Dim Folder As String = NewPackageFolder("1.0.1")
-        Dim Server As Process = StartUpdateApi(Folder)
-        Try
-            Assert.True(ServiceAgentAutomaticUpdate(Log, Nothing))
-        Finally
-            Server.Kill()
-        End Try
+        Assert.True(CheckAgainst(Folder, Nothing))
         Assert.Equal(1, Messages("Starting installation of new version"))
         Assert.Equal(0, Messages("ERROR:"))
         Dim Saved As String = Path.Combine(Path.GetDirectoryName(FileIO.SpecialDirectories.AllUsersApplicationData), "DorneZaServiceAgent-1.0.1.msi")
@@ -80,16 +79,10 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job5_APackageThatWindowsInstallerRejectsFailsTheCheck()
-        Dim Log As EventLog = NewApplicationLog()
         Dim Folder As String = NewFolder()
         File.WriteAllBytes(Path.Combine(Folder, "DorneZaServiceAgent-1.0.2.msi"), New Byte(4095) {})
-        Dim Server As Process = StartUpdateApi(Folder)
         Dim LastCheck As DateTime
-        Try
-            Assert.False(ServiceAgentAutomaticUpdate(Log, LastCheck))
-        Finally
-            Server.Kill()
-        End Try
+        Assert.False(CheckAgainst(Folder, LastCheck))
         Assert.Equal(DateTime.MinValue, LastCheck)
         Assert.Equal(1, Messages("ERROR: Failed to install MSI!"))
     End Sub
