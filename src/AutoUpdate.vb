@@ -80,7 +80,7 @@ Module AutoUpdate
 
     End Function
 
-    Private Function IsInternetAvaliableByDns(HostName As String) As Boolean
+    Private Function IsInternetAvailableByDns(HostName As String) As Boolean
 
         Try
             Dim Addresses As IPHostEntry = Dns.GetHostEntry(HostName)
@@ -109,7 +109,7 @@ Module AutoUpdate
             Dim AgentVersion As Version
 
             ' Test to see if we have Internet access
-            If IsInternetAvaliableByDns(UpdateUri.Host) = False Then
+            If IsInternetAvailableByDns(UpdateUri.Host) = False Then
                 Logger("ERROR: Unable to resolve DNS for " + UpdateUri.Host + "!", EventLogHandle)
                 Return False
             End If
@@ -160,23 +160,23 @@ Module AutoUpdate
             ' Get the downloaded file name
             Dim UpdateFile As String = Path.GetFileName(VersionInfo.url)
 
-            Dim UpdateFullFilenme As String = UpdatePath + "\" + UpdateFile
+            Dim UpdateFullFilename As String = UpdatePath + "\" + UpdateFile
 
             ' If we've already file, test the file is good to use again, if not delete it
-            If File.Exists(UpdateFullFilenme) Then
-                Dim ExistingFile As Byte() = My.Computer.FileSystem.ReadAllBytes(UpdateFullFilenme)
+            If File.Exists(UpdateFullFilename) Then
+                Dim ExistingFile As Byte() = My.Computer.FileSystem.ReadAllBytes(UpdateFullFilename)
                 If Not ExistingFile.Length = VersionInfo.size Then
-                    File.Delete(UpdateFullFilenme)
+                    File.Delete(UpdateFullFilename)
                 Else
                     If Not HashSHA256ByteArray(ExistingFile).ToLower = VersionInfo.sha256.ToLower Then
-                        File.Delete(UpdateFullFilenme)
+                        File.Delete(UpdateFullFilename)
                     End If
                 End If
 
             End If
 
             ' If the file doesn't exist, try and download it and do size/hash checks on it
-            If File.Exists(UpdateFullFilenme) = False Then
+            If File.Exists(UpdateFullFilename) = False Then
 
                 ' Make sure the file downloads
                 Dim DownloadFile As Byte() = FetchUriAsByteArray(New Uri(VersionInfo.url))
@@ -203,25 +203,25 @@ Module AutoUpdate
                 End If
 
                 ' Save downloaded update
-                My.Computer.FileSystem.WriteAllBytes(UpdateFullFilenme, DownloadFile, False)
+                My.Computer.FileSystem.WriteAllBytes(UpdateFullFilename, DownloadFile, False)
 
                 ' Final test and exit safety
-                If Not File.Exists(UpdateFullFilenme) Then
-                    Logger("ERROR: Failed to write MSI update file to " + UpdateFullFilenme, EventLogHandle)
+                If Not File.Exists(UpdateFullFilename) Then
+                    Logger("ERROR: Failed to write MSI update file to " + UpdateFullFilename, EventLogHandle)
                     Return False
                 End If
 
             End If
 
             ' Final test
-            If Not File.Exists(UpdateFullFilenme) Then
-                Logger("ERROR: Couldn't locate MSI file at " + UpdateFullFilenme, EventLogHandle)
+            If Not File.Exists(UpdateFullFilename) Then
+                Logger("ERROR: Couldn't locate MSI file at " + UpdateFullFilename, EventLogHandle)
                 Return False
             End If
 
             ' If we got here then everyhting is good to install!
             Logger("Starting installation of new version", EventLogHandle)
-            If InstallMSI(UpdateFullFilenme) = False Then
+            If InstallMSI(UpdateFullFilename) = False Then
                 Logger("ERROR: Failed to install MSI!", EventLogHandle)
                 Return False
             End If
