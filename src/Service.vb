@@ -22,19 +22,19 @@ Public Class Service
     Public Shared Sub Main()
 
         ' This will automatically run in debug mode if .Net determines we're running in a dev envrionment
-        Dim DebugServiceJustInstance As Boolean = False
+        Dim DebugMode As Boolean = False
         For Each CommandArg As String In Environment.GetCommandLineArgs()
 
             Select Case CommandArg
                 Case "debug"
-                    DebugServiceJustInstance = True
+                    DebugMode = True
                     Exit For
             End Select
 
         Next
 
         ' If we're not running in debug, then make sure we run as a service (because of course, we are a service!)
-        If DebugServiceJustInstance = False Then
+        If DebugMode = False Then
             Dim ServicesToRun() As System.ServiceProcess.ServiceBase
 
             ServicesToRun = New System.ServiceProcess.ServiceBase() {New Service}
