@@ -49,10 +49,7 @@ Module AutoUpdate
         MsiSetInternalUI(INSTALLUILEVEL.INSTALLUILEVEL_NONE Or INSTALLUILEVEL.INSTALLUILEVEL_SOURCERESONLY, phWnd)
 
         ' Run the install
-        Dim packagePath, commandLine As String
-        packagePath = MSIFile
-        commandLine = ""
-        Dim result As Integer = MsiInstallProduct(packagePath, commandLine)
+        Dim result As Integer = MsiInstallProduct(MSIFile, "")
 
         ' Return the result
         If result = ERROR_SUCCESS Then
@@ -66,10 +63,7 @@ Module AutoUpdate
     Private Function RemoveMSI(MSIFile As String) As Boolean
 
         ' Run the uninstall
-        Dim packagePath, commandLine As String
-        packagePath = MSIFile
-        commandLine = "REMOVE=ALL"
-        Dim result As Integer = MsiInstallProduct(packagePath, commandLine)
+        Dim result As Integer = MsiInstallProduct(MSIFile, "REMOVE=ALL")
 
         ' Return the result
         If result = ERROR_SUCCESS Then
@@ -83,7 +77,7 @@ Module AutoUpdate
     Private Function IsInternetAvailableByDns(HostName As String) As Boolean
 
         Try
-            Dim Addresses As IPHostEntry = Dns.GetHostEntry(HostName)
+            Dns.GetHostEntry(HostName)
             Return True
         Catch ex As Exception
             Return False
