@@ -70,7 +70,7 @@ Module ServiceAgent
             Dim UpdateDelay As Integer = RandomNumber(1, 10)
 
             ' Fetch the update information and wait for it
-            Logger("Performing Automatic Update check (with " & CStr(UpdateDelay) & " second delay)", EventLogHandle)
+            Logger("Performing Automatic Update check (with " & UpdateDelay & " second delay)", EventLogHandle)
             Thread.Sleep(UpdateDelay * 1000)
 
             ' Try and run the update
@@ -100,11 +100,8 @@ Module ServiceAgent
     Private Function UnixEpoch(InputDate As DateTime) As Double
 
         Dim EpochStart As New DateTime(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Local)
-        Dim EpochNow As Double
 
-        EpochNow = (InputDate.ToUniversalTime - EpochStart).TotalSeconds
-
-        Return EpochNow
+        Return (InputDate.ToUniversalTime - EpochStart).TotalSeconds
 
 
     End Function
