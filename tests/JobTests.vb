@@ -4,13 +4,13 @@ Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' One test a job of ../shared/JOBS.md, through the program as it joins its own parts
+' One test for each thing the agent does, through the program as it joins its own parts
 Public Class JobTests
 
     Private Const CheckStarted As String = "Performing Automatic Update check (with "
 
     <Fact>
-    Public Sub Job1_DebugRunsTheAgentInTheForeground()
+    Public Sub DebugRunsTheAgentInTheForeground()
         NewApplicationLog()
         Dim Program As Process = Start("mono", "DorneZaServiceAgent.exe debug")
         Try
@@ -22,7 +22,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_RunsUnderMonoServiceAndStopsOnTerm()
+    Public Sub RunsUnderMonoServiceAndStopsOnTerm()
         NewApplicationLog()
         Dim LockFile As String = Path.Combine(NewFolder(), "service.lock")
         Start("mono-service", "-l:" & LockFile & " DorneZaServiceAgent.exe").WaitForExit()
@@ -37,7 +37,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_CreatesItsSourceInTheApplicationLogAndLogsEachStep()
+    Public Sub CreatesItsSourceInTheApplicationLogAndLogsEachStep()
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & NewFolder())
         Dim Program As Process = Start("mono", "DorneZaServiceAgent.exe debug")
         Try
@@ -60,7 +60,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub Job4_AVersionThatIsNotNewerIsCurrent()
+    Public Sub AVersionThatIsNotNewerIsCurrent()
         Dim LastCheck As DateTime
         Assert.True(CheckAgainst(NewPackageFolder("0.9.5"), LastCheck))
         Assert.NotEqual(DateTime.MinValue, LastCheck)
@@ -68,7 +68,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job5_ANewerPackageIsDownloadedVerifiedSavedAndInstalled()
+    Public Sub ANewerPackageIsDownloadedVerifiedSavedAndInstalled()
         Dim Folder As String = NewPackageFolder("1.0.1")
         Assert.True(CheckAgainst(Folder, Nothing))
         Assert.Equal(1, Messages("Starting installation of new version"))
@@ -78,7 +78,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job5_APackageThatWindowsInstallerRejectsFailsTheCheck()
+    Public Sub APackageThatWindowsInstallerRejectsFailsTheCheck()
         Dim Folder As String = NewFolder()
         File.WriteAllBytes(Path.Combine(Folder, "DorneZaServiceAgent-1.0.2.msi"), New Byte(4095) {})
         Dim LastCheck As DateTime
@@ -88,7 +88,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_AfterASuccessfulCheckTheNextTurnStartsNoOther()
+    Public Sub AfterASuccessfulCheckTheNextTurnStartsNoOther()
         NewApplicationLog()
         Dim Server As Process = StartUpdateApi(NewPackageFolder("0.9.5"))
         Dim Program As Process = Start("mono", "DorneZaServiceAgent.exe debug")
@@ -103,7 +103,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_AfterAFailedCheckTheNextTurnStartsAnother()
+    Public Sub AfterAFailedCheckTheNextTurnStartsAnother()
         NewApplicationLog()
         Dim Program As Process = Start("mono", "DorneZaServiceAgent.exe debug")
         Try
